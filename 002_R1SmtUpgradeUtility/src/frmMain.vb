@@ -49,7 +49,7 @@ Public Class frmMain
         Try
             m_ObjectDB = New clsPMObjectDB
             'initialize the biokey function 
-            Call R1SmtFunctions.R1SmtFunction_Initialize()
+            Call R1Functions.R1Function_Initialize()
 
             ReadConfiguration()
             ReadStateFile(m_currentRecord)
@@ -217,10 +217,10 @@ Public Class frmMain
         End If
 
         ' A VB array bound is the upper index, so Template holds TemplateSize + 1 bytes.
-        Dim Template(R1SmtFunctions.R1SmtFunction_TemplateSize) As Byte
+        Dim Template(R1Functions.R1Function_TemplateSize) As Byte
         Dim tmpltSize As Integer
 
-        rc = R1SmtFunctions.R1SmtFunction_Extract(ImageData, ImageLength, Template, tmpltSize)
+        rc = R1Functions.R1Function_Extract(ImageData, ImageLength, Template, tmpltSize)
 
         If rc <> 0 Then
 
@@ -231,7 +231,7 @@ Public Class frmMain
                 ErrMsg = ErrMsg + " "
             Next
 
-            R1SmtFunctions.R1SmtFunction_GetLastError(ErrMsg, ERR_MSG_SIZE)
+            R1Functions.R1Function_GetLastError(ErrMsg, ERR_MSG_SIZE)
             Dim isImageError = False
             ' Only these messages mark the image itself as unusable. Such records are logged and
             ' skipped, and every other extraction error is retried.

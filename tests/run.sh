@@ -1,0 +1,14 @@
+#!/usr/bin/env bash
+# Builds everything and runs all tests: brings up the database and the stand-ins they use, then
+# runs the xunit console under mono. Needs a display ($DISPLAY, e.g. Xvfb).
+set -eu
+cd "$(dirname "$0")/.."
+dotnet build BackEnd.slnx -nologo -v q
+bash 002_R1SmtUpgradeUtility/db/start.sh
+export ODBCINI="$PWD/002_R1SmtUpgradeUtility/db/odbc.ini" MONO_IOMAP=all
+packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
+mono "$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" tests/bin/Debug/net48/BackEnd.Tests.dll -noshadow "$@" | tee /tmp/backend-tests.log
+summary=$(grep -oE 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+' /tmp/backend-tests.log | tail -1)
+total=$(echo "$summary" | sed -E 's/Total: ([0-9]+).*/\1/'); failed=$(echo "$summary" | sed -E 's/.*Failed: ([0-9]+)/\1/')
+echo "$((total - failed)) passed, $failed failed"
+[ "$failed" = 0 ]

@@ -3,7 +3,7 @@
 # runs the xunit console under mono. Needs a display ($DISPLAY, e.g. Xvfb).
 set -eu
 cd "$(dirname "$0")/.."
-dotnet build BackEnd.slnx -nologo -v q
+dotnet build BackEnd.slnx -nologo -v q -clp:"ErrorsOnly;NoSummary"
 bash 002_R1SmtUpgradeUtility/db/start.sh
 export ODBCINI="$PWD/002_R1SmtUpgradeUtility/db/odbc.ini" MONO_IOMAP=all
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')

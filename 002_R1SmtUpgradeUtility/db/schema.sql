@@ -26,7 +26,8 @@ CREATE OR REPLACE VIEW object_views AS
            "DisplayRotation", "Identifier", "Description", "Full_O_ID", "ReviewState", "Deleted", "State"
     FROM objects;
 
--- Stores one object. A new O_ID is made when none is given, and a new Identifier likewise.
+-- Stores one object. A new O_ID is made when none is given, and a new Identifier likewise. An
+-- object whose bytes stay elsewhere under B_ID gets an empty Blob, which DB reads back as no bytes.
 CREATE OR REPLACE FUNCTION objects_add(site text, usr text, d text, r text, f text, fi text, b text,
     img bytea, typ text, status text, imptype text, impmethod text, compr text, fmt text, rot text,
     ident text, descr text, narr text, lat text, lon text, parent text, full_oid text, thumbtype text,
@@ -40,7 +41,7 @@ BEGIN
         "CompressionCode", "ObjectFormatCode", "DisplayRotation", "Identifier", "Description",
         "Narrative", "Latitude", "Longitude", "Parent_O_ID", "Full_O_ID", "ThumbnailType_ID",
         "FirstEyeX", "FirstEyeY", "SecondEyeX", "SecondEyeY")
-    VALUES (st, new_oid, site, usr, d, r, f, fi, b, img, typ, status, imptype, impmethod, compr, fmt,
+    VALUES (st, new_oid, site, usr, d, r, f, fi, b, COALESCE(img, ''), typ, status, imptype, impmethod, compr, fmt,
         NULLIF(rot, '')::int, new_ident, descr, narr, lat, lon, parent, NULLIF(full_oid, ''), thumbtype,
         eyes[1], eyes[2], eyes[3], eyes[4]);
 END $$;
@@ -62,7 +63,6 @@ LANGUAGE sql AS $$
         imptype, impmethod, compr, fmt, rot, ident, descr, narr, lat, lon, parent, NULL, NULL,
         ARRAY[eye1x::int, eye1y::int, eye2x::int, eye2y::int], oid) a $$;
 
--- The bytes stay elsewhere under B_ID, so the object has no Blob.
 CREATE OR REPLACE FUNCTION ObjectsInsertB_ID(OUT ret int, site text, usr text, d text, r text, f text,
     fi text, b text, typ text, status text, imptype text, impmethod text, compr text, fmt text, rot text,
     INOUT ident text, descr text, narr text, lat text, lon text, parent text, INOUT oid text DEFAULT NULL)
@@ -167,7 +167,7 @@ LANGUAGE sql AS $$ SELECT * FROM objects WHERE "O_ID" = oid $$;
 CREATE OR REPLACE FUNCTION ObjectsRetrieveS(site text, usr text, oid text)
 RETURNS TABLE ("O_ID" text, "ObjectFormatCode" text, "DisplayRotation" int, "Blob" bytea) LANGUAGE sql AS $$
     SELECT o."O_ID", o."ObjectFormatCode", o."DisplayRotation", o."Blob" FROM objects o
-    WHERE o."O_ID" = oid AND o."Deleted" = 0 AND o."Blob" IS NOT NULL $$;
+    WHERE o."O_ID" = oid AND o."Deleted" = 0 AND octet_length(o."Blob") > 0 $$;
 
 CREATE OR REPLACE FUNCTION ObjectsRetrieveSF(site text, usr text, top_r text, oid text)
 RETURNS TABLE ("O_ID" text, "ObjectFormatCode" text, "DisplayRotation" int, "Blob" bytea) LANGUAGE sql AS $$
@@ -258,14 +258,14 @@ CREATE OR REPLACE FUNCTION ObjectsRetrieveVerified(OUT ret int, oid text, OUT ve
 
 -- State lookups: the first live object after cur, in state order, of the D_ID (any D_ID when d is
 -- NULL) and of one category. Face fronts have ObjectTypeCode FACEFRONT, fingerprints one of the
--- ten finger codes (their WSQ copy is a child with ObjectFormatCode WSQ), and full images are those
--- that are no thumbnail.
+-- ten finger codes (their WSQ copy is a child with ObjectFormatCode WSQ), and full images (face
+-- fronts among them) are those that are no thumbnail.
 CREATE OR REPLACE FUNCTION objects_next(cur text, d text, category text) RETURNS SETOF objects
 LANGUAGE sql AS $$
     SELECT * FROM objects o
     WHERE o."State" > COALESCE(NULLIF(cur, '')::bigint, 0) AND (d IS NULL OR o."D_ID" = d) AND o."Deleted" = 0
       AND CASE category
-          WHEN 'face' THEN upper(o."ObjectTypeCode") = 'FACEFRONT'
+          WHEN 'face' THEN upper(o."ObjectTypeCode") = 'FACEFRONT' AND o."Full_O_ID" IS NULL
           WHEN 'fp' THEN upper(o."ObjectTypeCode") IN ('RT', 'RI', 'RM', 'RR', 'RL', 'LT', 'LI', 'LM', 'LR', 'LL')
                          AND upper(COALESCE(o."ObjectFormatCode", '')) <> 'WSQ'
           WHEN 'full' THEN o."Full_O_ID" IS NULL

@@ -1,0 +1,101 @@
+Imports R1SmtUpgradeUtility
+
+''' <summary>
+''' The rules of DB that clsPMObjectDB's jobs rest on, against the PostgreSQL replacement.
+''' </summary>
+Public Class DBTests
+    Implements IDisposable
+
+    Private ReadOnly db As New DB()
+    Private ReadOnly objects As New clsPMObjectDB() With {.DSN = "Mugshot", .DBUserName = "PELLETO", .DBPassword = "<password>", .Site = "S1", .UserName = "tester"}
+    Private ReadOnly d As String = Guid.NewGuid().ToString()
+    Private ReadOnly photo As Byte() = {&HFF, &HD8, &HFF, 7, 8, 9}
+    Private ReadOnly oid As String = ""
+
+    Public Sub New()
+        Dim identifier As String = ""
+        Assert.Equal(0, CInt(objects.Insert(d, "R9", "F1", "FI1", photo, "FACEFRONT", "A", "CAPTURE", "M", "NONE", "JPG", 0, identifier, "", "", 0, 0, "", oid)))
+        Assert.Equal(0, db.Connect("Mugshot", "PELLETO", "<password>"))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        db.Disconnect()
+    End Sub
+
+    Private Function Rows(ByVal id As String) As Integer
+        Dim columns As String() = Nothing, data As String() = Nothing, images As Object() = Nothing, n As Integer
+        Assert.Equal(0, objects.Retrieve(id, columns, data, images, n))
+        Return n
+    End Function
+
+    <Fact>
+    Public Sub SlotsBindByPositionTheReturnSlotIsFilledInAndOutputsComeBack()
+        Assert.Equal(0, db.OpenQuery("{? = call ObjectsRetrieveR_ID_D_ID(?, ?, ?)}"))
+        Assert.Equal(1, db.OpenQuery("{? = call ObjectsRetrieveR_ID(?, ?)}"))
+        db.SetParameterByNumber(1, oid)
+        db.SetParameterOutByNumber(3)
+        db.SetParameterOutByNumber(2)
+        Assert.Equal(0, db.ExecuteQuery())
+        Assert.Equal({"0", "R9", d}, {db.GetParameterByNumber(0), db.GetParameterByNumber(2), db.GetParameterByNumber(3)})
+        db.CloseQuery()
+
+        ' A slot set as output and then given a value is sent both ways.
+        Dim identifier As String = "ID-" & d, newOid As String = ""
+        Assert.Equal(0, CInt(objects.Insert(d, "R9", "F1", "FI1", photo, "FACEFRONT", "A", "CAPTURE", "M", "NONE", "JPG", 0, identifier, "", "", 0, 0, "", newOid)))
+        Assert.Equal("ID-" & d, identifier)
+    End Sub
+
+    <Fact>
+    Public Sub RowsComeBackColumnByColumnAndBytesWhole()
+        Assert.Equal(0, db.OpenQuery("{call ObjectsRetrieve(?, ?, ?)}"))
+        db.SetParameterByNumber(0, "S1")
+        db.SetParameterByNumber(1, "tester")
+        db.SetParameterByNumber(2, oid)
+        Assert.Equal(0, db.RetrieveQuery())
+        Dim eof As Boolean, image As Byte() = Nothing
+        Assert.Equal(0, db.GetNext(eof))
+        Assert.False(eof)
+        Assert.Equal("R9", db.GetColumn("R_ID"))
+        Assert.Equal("O_ID", db.GetColumnName(1))
+        Assert.Equal(oid, db.GetColumnByNumber(1))
+        Assert.Equal(0, db.GetImage("Blob", image))
+        Assert.Equal(photo, image)
+        Assert.Equal(0, db.GetNext(eof))
+        Assert.True(eof)
+        Assert.Equal(1, db.OpenQuery("{call ObjectsRetrieve(?, ?, ?)}"))
+    End Sub
+
+    <Fact>
+    Public Sub ARolledBackTransactionLeavesNoChangeAndACommittedOneKeepsIt()
+        For Each commit As Boolean In {False, True}
+            Assert.Equal(0, db.BeginTransAction())
+            Assert.Equal(1, db.BeginTransAction())
+            Assert.Equal(0, db.OpenQuery("{? = call ObjectsDelete(?, ?, ?)}"))
+            db.SetParameterByNumber(1, "S1")
+            db.SetParameterByNumber(2, "tester")
+            db.SetParameterByNumber(3, oid)
+            Assert.Equal(0, db.ExecuteQuery())
+            db.CloseQuery()
+            Assert.Equal(0, If(commit, db.CommitTransAction(), db.RollBackTransaction()))
+            Assert.Equal(If(commit, 0, 1), Rows(oid))
+        Next
+        Assert.Equal(1, db.CommitTransAction())
+    End Sub
+
+    <Fact>
+    Public Sub AFailureReturnsOneAndItsMessageStaysInLastErrorAfterASuccess()
+        Assert.Equal(0, db.OpenQuery("{? = call NoSuchProcedure(?)}"))
+        db.SetParameterByNumber(1, oid)
+        Assert.Equal(1, db.ExecuteQuery())
+        Dim message As String = db.LastError
+        Assert.Contains("nosuchprocedure", message)
+        db.CloseQuery()
+
+        Assert.Equal(0, db.OpenQuery("{? = call ObjectsRetrieveR_ID(?, ?)}"))
+        db.SetParameterByNumber(1, oid)
+        db.SetParameterOutByNumber(2)
+        Assert.Equal(0, db.ExecuteQuery())
+        Assert.Equal(message, db.LastError)
+    End Sub
+
+End Class

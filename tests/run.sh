@@ -6,6 +6,9 @@ cd "$(dirname "$0")/.."
 dotnet build BackEnd.slnx -nologo -v q -clp:"ErrorsOnly;NoSummary"
 bash 002_R1SmtUpgradeUtility/db/start.sh
 export ODBCINI="$PWD/002_R1SmtUpgradeUtility/db/odbc.ini" MONO_IOMAP=all
+mono stubs/SqlServerStandIn/bin/Debug/net48/SqlServerStandIn.exe localhost Mugshot >/dev/null 2>&1 &
+trap 'kill $! 2>/dev/null' EXIT
+sleep 1
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 mono "$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" tests/bin/Debug/net48/BackEnd.Tests.dll -noshadow "$@" | tee /tmp/backend-tests.log
 summary=$(grep -oE 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+' /tmp/backend-tests.log | tail -1)

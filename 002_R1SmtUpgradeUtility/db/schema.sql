@@ -335,3 +335,17 @@ CREATE OR REPLACE FUNCTION ObjectsRetrieveNextForUpgrade(OUT ret int, cur text, 
         SELECT "State", "O_ID" FROM objects
         WHERE "D_ID" = d AND "State" > cur::bigint AND "Deleted" = 0 AND "State" % process_count::int = modulus::int
         ORDER BY "State" LIMIT 1) o ON true $$;
+
+-- What R1SmtUpgradeUtility stores through SqlClient: each object's new template, and the images
+-- that gave none.
+CREATE TABLE IF NOT EXISTS smt_templates ("O_ID" text PRIMARY KEY, "D_ID" text, "Template" bytea, "TemplateSize" int);
+CREATE TABLE IF NOT EXISTS smt_enroll_errors ("SmtType" int, "D_ID" text, "O_ID" text, "ErrText" text,
+    "Logged" timestamptz NOT NULL DEFAULT now());
+
+CREATE OR REPLACE FUNCTION ROC_SMT_ImportTemplate_Upgrade(tmpl bytea, size int, oid text, d text) RETURNS void
+LANGUAGE sql AS $$
+    INSERT INTO smt_templates VALUES (oid, d, tmpl, size)
+    ON CONFLICT ("O_ID") DO UPDATE SET "D_ID" = d, "Template" = tmpl, "TemplateSize" = size $$;
+
+CREATE OR REPLACE FUNCTION SmtEnrollLogError(smt_type int, d text, oid text, err_text text) RETURNS void
+LANGUAGE sql AS $$ INSERT INTO smt_enroll_errors ("SmtType", "D_ID", "O_ID", "ErrText") VALUES (smt_type, d, oid, err_text) $$;

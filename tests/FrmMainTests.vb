@@ -149,10 +149,10 @@ Public Class FrmMainTests
     End Sub
 
     <Fact>
-    Public Sub AMissingStoredProcedureOrDIDWritesItsMessage()
-        WriteIni("D_ID=" & d)
+    Public Sub AMissingIniStoredProcedureOrDIDWritesItsMessage()
         Using form As New frmMain()
             form.Show()
+            Assert.EndsWith(" Mod:0", form.Text)
             Assert.False(Tick(form))
             Assert.Contains("No StoredProcedure parameter defined in .INI file.", form.txtMessage.Text)
         End Using

@@ -2,7 +2,7 @@
 -- procedure that clsPMObjectDB and frmMain call. psqlODBC runs {? = call F(...)} as a select from
 -- F: the return value comes first among the result columns, then each output or in-out slot in
 -- order, and a slot sent output-only is left out of the call (so an in-out slot that is sometimes
--- output-only has a DEFAULT). Every procedure returns 0. Loading this file again does no harm.
+-- output-only has a DEFAULT). A return marker always gets 0. Loading this file again does no harm.
 
 CREATE TABLE IF NOT EXISTS objects (
     "State" bigserial UNIQUE,
@@ -228,7 +228,7 @@ CREATE OR REPLACE FUNCTION ObjectsRetrieveBlobSize(oid text, OUT blob_size bigin
     SELECT octet_length("Blob")::bigint FROM objects WHERE "O_ID" = oid $$;
 
 CREATE OR REPLACE FUNCTION ObjectsRetrieveLargestState(OUT ret int, OUT state bigint) LANGUAGE sql AS $$
-    SELECT 0, max("State") FROM objects $$;
+    SELECT 0, COALESCE(max("State"), 0) FROM objects $$;
 
 -- Review.
 CREATE OR REPLACE FUNCTION objects_review(oid text, new_state text, reason text DEFAULT NULL)

@@ -12,7 +12,6 @@
 
 static char last_error[256] = "";
 static unsigned char probe[TEMPLATE_SIZE];
-static int probe_size = 0;
 
 static int fail(const char *message)
 {
@@ -63,7 +62,7 @@ static int similarity(const unsigned char *a, const unsigned char *b)
 void R1Function_Initialize(void)
 {
     last_error[0] = '\0';
-    probe_size = 0;
+    memset(probe, 0, sizeof(probe));
 }
 
 int R1Function_TemplateSize(void)
@@ -101,7 +100,6 @@ int R1Function_ResetMatcher(const unsigned char *tmpl, int templateSize)
     if (tmpl == NULL || templateSize < 1 || templateSize > TEMPLATE_SIZE) return fail("Invalid template size");
     memset(probe, 0, sizeof(probe));
     memcpy(probe, tmpl, templateSize);
-    probe_size = templateSize;
     return 0;
 }
 

@@ -7,7 +7,7 @@ Public Class DBTests
     Implements IDisposable
 
     Private ReadOnly db As New DB()
-    Private ReadOnly objects As New clsPMObjectDB() With {.DSN = "Mugshot", .DBUserName = "PELLETO", .DBPassword = "<password>", .Site = "S1", .UserName = "tester"}
+    Private ReadOnly objects As R1SmtUpgradeUtility.clsPMObjectDB = ObjectsOnMugshot()
     Private ReadOnly d As String = Guid.NewGuid().ToString()
     Private ReadOnly photo As Byte() = {&HFF, &HD8, &HFF, 7, 8, 9}
     Private ReadOnly oid As String = ""

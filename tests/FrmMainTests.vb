@@ -9,7 +9,7 @@ Public Class FrmMainTests
     Private ReadOnly folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
     Private ReadOnly startFolder As String = Directory.GetCurrentDirectory()
     Private ReadOnly d As String = Guid.NewGuid().ToString()
-    Private ReadOnly objects As New clsPMObjectDB() With {.DSN = "Mugshot", .DBUserName = "PELLETO", .DBPassword = "<password>"}
+    Private ReadOnly objects As R1SmtUpgradeUtility.clsPMObjectDB = ObjectsOnMugshot()
     Private ReadOnly forms As New List(Of frmMain)
 
     Public Sub New()

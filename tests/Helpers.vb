@@ -22,6 +22,13 @@ Module Helpers
         Return path
     End Function
 
+    ''' <summary>
+    ''' clsPMObjectDB on the DSN "Mugshot" with the login that frmMain uses.
+    ''' </summary>
+    Function ObjectsOnMugshot() As R1SmtUpgradeUtility.clsPMObjectDB
+        Return New R1SmtUpgradeUtility.clsPMObjectDB() With {.DSN = "Mugshot", .DBUserName = "PELLETO", .DBPassword = "<password>", .Site = "S1", .UserName = "tester"}
+    End Function
+
     Function GetField(ByVal target As Object, ByVal name As String) As Object
         Return target.GetType().GetField(name, Flags).GetValue(target)
     End Function

@@ -5,7 +5,7 @@ Imports R1SmtUpgradeUtility
 ''' </summary>
 Public Class ObjectDBTests
 
-    Private ReadOnly objects As New clsPMObjectDB() With {.DSN = "Mugshot", .DBUserName = "PELLETO", .DBPassword = "<password>", .Site = "S1", .UserName = "tester"}
+    Private ReadOnly objects As R1SmtUpgradeUtility.clsPMObjectDB = ObjectsOnMugshot()
     Private ReadOnly d As String = Guid.NewGuid().ToString()
     Private ReadOnly photo As Byte() = {&HFF, &HD8, &HFF, 1, 2, 3, 4, 5}
 

@@ -9,7 +9,7 @@ bash 002_R1SmtUpgradeUtility/db/start.sh
 export ODBCINI="$PWD/002_R1SmtUpgradeUtility/db/odbc.ini" MONO_IOMAP=all
 folder=002_R1SmtUpgradeUtility/src/bin/Debug/net48
 server=$(sed -n 's/^DBServer=\([^,\r]*\).*/\1/p' "$folder/R1SmtUpgradeUtility.ini")
-mono stubs/SqlServerStandIn/bin/Debug/net48/SqlServerStandIn.exe "${server:-localhost}" Mugshot &
+mono stubs/SqlServerStandIn/bin/Debug/net48/SqlServerStandIn.exe "${server:-localhost}" MugshotStore &
 trap 'kill $! 2>/dev/null' EXIT
 cd "$folder"
 mono R1SmtUpgradeUtility.exe

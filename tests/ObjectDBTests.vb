@@ -54,6 +54,10 @@ Public Class ObjectDBTests
         Assert.NotEmpty(oid)
         Assert.NotEmpty(identifier)
         Assert.Equal({d, "90", "desc", "tester"}, {Fields(oid)("D_ID"), Fields(oid)("DisplayRotation"), Fields(oid)("Description"), Fields(oid)("UserName")})
+        Dim callersOid As String = "MY-" & d
+        Ok(objects.Insert(d, "R1", "F1", "FI1", photo, "FACEFRONT", "A", "CAPTURE", "M", "NONE", "JPG", 0, "", "", "", 0, 0, "", callersOid))
+        Assert.Equal("MY-" & d, callersOid)
+        Assert.Equal(d, Fields(callersOid)("D_ID"))
 
         Dim mine As String = "MINE-" & d
         Dim given As String = StoredBy(Function() objects.InsertEx(d, "R1", "F1", "FI1", photo, "FACEFRONT", "A", "CAPTURE", "M", "NONE", "JPG", 0, mine, "", "", 0, 0, "", 11, 12, 13, 14, ""))
@@ -150,6 +154,8 @@ Public Class ObjectDBTests
         Assert.Equal(d, Table(columns, data, n).Single()("d"))
         Assert.Equal(1, objects.RetrieveDataByO_ID("ObjectsRetrieve;x", oid, columns, data, n))
         Ok(objects.RetrieveFieldInfo(oid, columns, data, n))
+        Dim info As Dictionary(Of String, String) = Table(columns, data, n).ToDictionary(Function(row) row("Field"), Function(row) row("Value"))
+        Assert.Equal({d, "desc"}, {info("D_ID"), info("Description")})
     End Sub
 
     <Fact>

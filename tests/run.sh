@@ -6,7 +6,7 @@ cd "$(dirname "$0")/.."
 dotnet build BackEnd.slnx -nologo -v q -clp:"ErrorsOnly;NoSummary"
 bash 002_R1SmtUpgradeUtility/db/start.sh
 export ODBCINI="$PWD/002_R1SmtUpgradeUtility/db/odbc.ini" MONO_IOMAP=all
-mono stubs/SqlServerStandIn/bin/Debug/net48/SqlServerStandIn.exe localhost Mugshot >/dev/null 2>&1 &
+mono stubs/SqlServerStandIn/bin/Debug/net48/SqlServerStandIn.exe localhost MugshotStore >/dev/null 2>&1 &
 trap 'kill $! 2>/dev/null' EXIT
 sleep 1
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')

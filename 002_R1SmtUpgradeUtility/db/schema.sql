@@ -1,8 +1,9 @@
--- The MUGSHOT database as the programs reach it: the objects table, and one function for each
--- procedure that clsPMObjectDB and frmMain call. psqlODBC runs {? = call F(...)} as a select from
--- F: the return value comes first among the result columns, then each output or in-out slot in
--- order, and a slot sent output-only is left out of the call (so an in-out slot that is sometimes
--- output-only has a DEFAULT). A return marker always gets 0. Loading this file again does no harm.
+-- The MUGSHOT database as the programs reach it through the SQL Server stand-in: the objects
+-- table, and one function for each procedure that clsPMObjectDB and frmMain call. The stand-in runs
+-- a call of F as SELECT * FROM F(...): a first column ret is the return status, the other columns
+-- fill each output or in-out slot in order (or, in a call with none, are its rows), and a slot sent
+-- output-only is left out of the call (so an in-out slot that is sometimes output-only has a
+-- DEFAULT). Loading this file again does no harm.
 
 CREATE TABLE IF NOT EXISTS objects (
     "State" bigserial UNIQUE,

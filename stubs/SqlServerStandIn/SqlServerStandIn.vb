@@ -1,25 +1,30 @@
 ''' <summary>
-''' Stand-in for the SQL Server that R1SmtUpgradeUtility reaches through SqlClient. It is not SQL
-''' Server: it speaks just enough TDS for that client (PRELOGIN without encryption, LOGIN7, and the
-''' RPC call of sp_executesql that carries one EXEC statement), checks each login by opening the
-''' ODBC connection with its credentials, and hands each EXEC on to the procedure of the same name
-''' in the database behind the DSN, with the values bound as parameters.
-''' Usage: SqlServerStandIn.exe [host, default localhost] [ODBC DSN, default Mugshot]
+''' Stand-in for the SQL Server MUGSHOT that R1SmtUpgradeUtility reaches through SqlClient, and DB
+''' through FreeTDS under the DSN "Mugshot". It is not SQL Server: it speaks just enough TDS for those
+''' two clients (PRELOGIN without encryption, LOGIN7, RPC requests, SQL batches and transaction
+''' manager requests), checks each login by opening the ODBC connection with its credentials, and
+''' hands each request on to the database behind that DSN, with the values bound as parameters.
+''' Usage: SqlServerStandIn.exe [host, default localhost] [ODBC DSN, default MugshotStore]
 ''' </summary>
 Module SqlServerStandIn
 
     Private Const Port As Integer = 1433
     Private Const PacketPreLogin As Byte = &H12
     Private Const PacketLogin7 As Byte = &H10
+    Private Const PacketBatch As Byte = &H1
     Private Const PacketRpc As Byte = &H3
     Private Const PacketReply As Byte = &H4
+    Private Const PacketTransaction As Byte = &HE
+    Private Const PacketSize As Integer = 4096
     Private Const ProcIdExecuteSql As Integer = 10
+    Private Const DoneInProc As Byte = &HFF
+    Private Const DoneProc As Byte = &HFE
 
     Private m_DSN As String
 
     Sub Main(ByVal args() As String)
         Dim host As String = If(args.Length > 0, args(0), "localhost")
-        m_DSN = If(args.Length > 1, args(1), "Mugshot")
+        m_DSN = If(args.Length > 1, args(1), "MugshotStore")
         For Each address As IPAddress In Dns.GetHostAddresses(host)
             Dim listener As New TcpListener(address, Port)
             listener.Start()
@@ -38,8 +43,11 @@ Module SqlServerStandIn
 
     Private Sub Serve(ByVal client As TcpClient)
         Dim connection As OdbcConnection = Nothing
+        Dim transaction As OdbcTransaction = Nothing
         Try
             Using client
+                ' Each reply goes out at once, not held back until the client acknowledges the last.
+                client.NoDelay = True
                 Dim stream As NetworkStream = client.GetStream()
                 Dim type As Byte
                 Dim message As Byte() = ReadMessage(stream, type)
@@ -55,7 +63,11 @@ Module SqlServerStandIn
                                 Exit Do
                             End If
                         Case PacketRpc
-                            Send(stream, Execute(connection, message))
+                            Send(stream, Execute(connection, transaction, message))
+                        Case PacketBatch
+                            Send(stream, Batch(connection, transaction, message))
+                        Case PacketTransaction
+                            Send(stream, Transact(connection, transaction, message))
                         Case Else
                             Exit Do
                     End Select
@@ -104,11 +116,19 @@ Module SqlServerStandIn
         Return buffer
     End Function
 
+    ''' <summary>
+    ''' Sends the reply in packets of at most PacketSize bytes, the last marked end of message.
+    ''' </summary>
     Private Sub Send(ByVal stream As Stream, ByVal payload As Byte())
-        Dim length As Integer = payload.Length + 8
-        Dim header As Byte() = {PacketReply, 1, CByte(length \ 256), CByte(length Mod 256), 0, 0, 1, 0}
-        stream.Write(header, 0, 8)
-        stream.Write(payload, 0, payload.Length)
+        Dim offset As Integer = 0
+        Do
+            Dim size As Integer = Math.Min(payload.Length - offset, PacketSize - 8)
+            Dim length As Integer = size + 8
+            Dim header As Byte() = {PacketReply, CByte(If(offset + size = payload.Length, 1, 0)), CByte(length \ 256), CByte(length Mod 256), 0, 0, 1, 0}
+            stream.Write(header, 0, 8)
+            stream.Write(payload, offset, size)
+            offset += size
+        Loop While offset < payload.Length
     End Sub
 
     ''' <summary>
@@ -173,66 +193,198 @@ Module SqlServerStandIn
     End Function
 
     ''' <summary>
-    ''' Runs the EXEC statement of an sp_executesql call, e.g. "EXEC Proc @A, 12, @B", as
-    ''' {call Proc(?, ?, ?)} with @A and @B bound from the call's parameters and 12 as an integer.
+    ''' Runs an RPC request: a procedure by name (see CallProcedure), or sp_executesql. Its EXEC
+    ''' statement from SqlClient, e.g. "EXEC Proc @A, 12, @B", runs as {call Proc(?, ?, ?)} with @A
+    ''' and @B bound from the call's parameters and 12 as an integer; any other statement, as FreeTDS
+    ''' sends it with @P1, @P2, ... for its markers, runs as it is and gives back its rows or row count.
     ''' </summary>
-    Private Function Execute(ByVal connection As OdbcConnection, ByVal message As Byte()) As Byte()
+    Private Function Execute(ByVal connection As OdbcConnection, ByVal transaction As OdbcTransaction, ByVal message As Byte()) As Byte()
         Dim reply As New Tokens()
         Try
             Dim reader As New RpcReader(message)
+            If reader.ProcName IsNot Nothing Then
+                CallProcedure(connection, transaction, reader, reply)
+                Return reply.ToArray()
+            End If
             If reader.ProcId <> ProcIdExecuteSql Then
-                Throw New NotSupportedException("Only sp_executesql is handled here.")
+                Throw New NotSupportedException("Only sp_executesql and procedures by name are handled here.")
             End If
             Dim statement As String = CStr(reader.ReadParameter().Value)
             reader.ReadParameter()
             Dim values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
             Do While reader.HasMore
                 Dim parameter As KeyValuePair(Of String, Object) = reader.ReadParameter()
-                values(parameter.Key) = parameter.Value
+                ' FreeTDS leaves its values unnamed: they are @P1, @P2, ... in order.
+                values(If(parameter.Key = "", "@P" & (values.Count + 1), parameter.Key)) = parameter.Value
             Loop
 
+            Dim bound As New List(Of Object)
             Dim exec As Match = Regex.Match(statement, "^\s*EXEC\s+(\w+)\s+(.*?)\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             If Not exec.Success Then
-                Throw New NotSupportedException("Only an EXEC statement is handled here: " & statement)
+                Dim sql As String = Regex.Replace(statement, "@P\d+", Function(marker)
+                                                                          bound.Add(values(marker.Value))
+                                                                          Return "?"
+                                                                      End Function)
+                Using command As OdbcCommand = NewCommand(sql, connection, transaction, bound), rows As OdbcDataReader = command.ExecuteReader()
+                    reply.AddResults(rows, 0, DoneInProc)
+                End Using
+                reply.AddReturnStatus(0)
+                reply.AddDone(False, DoneProc)
+                Return reply.ToArray()
             End If
             Dim arguments As String() = exec.Groups(2).Value.Split(","c).Select(Function(a) a.Trim()).ToArray()
             Dim markers As String = String.Join(", ", arguments.Select(Function(a) "?"))
-            Using command As New OdbcCommand("{call " & exec.Groups(1).Value & "(" & markers & ")}", connection)
-                For Each argument As String In arguments
-                    Dim number As Integer
-                    If argument.StartsWith("@") Then
-                        Dim value As Object = values(argument)
-                        command.Parameters.Add(argument, If(TypeOf value Is Byte(), OdbcType.Image, OdbcType.NVarChar)).Value = If(value, DBNull.Value)
-                    ElseIf Integer.TryParse(argument, number) Then
-                        command.Parameters.Add("@" & command.Parameters.Count, OdbcType.Int).Value = number
-                    Else
-                        Throw New NotSupportedException("Argument not handled here: " & argument)
-                    End If
-                Next
+            For Each argument As String In arguments
+                Dim number As Integer
+                If argument.StartsWith("@") Then
+                    bound.Add(values(argument))
+                ElseIf Integer.TryParse(argument, number) Then
+                    bound.Add(number)
+                Else
+                    Throw New NotSupportedException("Argument not handled here: " & argument)
+                End If
+            Next
+            Using command As OdbcCommand = NewCommand("{call " & exec.Groups(1).Value & "(" & markers & ")}", connection, transaction, bound)
                 command.ExecuteNonQuery()
             End Using
             reply.AddDone(False)
         Catch ex As Exception
-            reply.AddError(50000, 16, ex.Message)
-            reply.AddDone(True)
+            Return Refusal(ex)
         End Try
         Return reply.ToArray()
     End Function
 
     ''' <summary>
-    ''' Reads an RPC request: its headers, the procedure, then each parameter's name, status, type
-    ''' and value. Only the types that SqlClient sends for these calls: NVARCHAR and VARBINARY.
+    ''' Runs a procedure called by name, e.g. F(@P1, @P2 OUTPUT), as SELECT * FROM F(?) with every
+    ''' value bound, leaving out the output slots sent without one, so that the schema's DEFAULTs
+    ''' hold. A first result column named ret is the return status. The first row's other columns
+    ''' fill the output slots in order; a call with none gives them as a result set of every row.
+    ''' </summary>
+    Private Sub CallProcedure(ByVal connection As OdbcConnection, ByVal transaction As OdbcTransaction, ByVal reader As RpcReader, ByVal reply As Tokens)
+        Dim parameters As New List(Of KeyValuePair(Of String, Object))
+        Dim outputs As New List(Of Integer)
+        Do While reader.HasMore
+            Dim output As Boolean
+            parameters.Add(reader.ReadParameter(output))
+            If output Then
+                outputs.Add(parameters.Count - 1)
+            End If
+        Loop
+        Dim inputs As List(Of Object) = parameters.Where(Function(p, i) Not outputs.Contains(i) OrElse p.Value IsNot Nothing).Select(Function(p) p.Value).ToList()
+        Dim sql As String = "SELECT * FROM " & reader.ProcName & "(" & String.Join(", ", inputs.Select(Function(v) "?")) & ")"
+        Using command As OdbcCommand = NewCommand(sql, connection, transaction, inputs), rows As OdbcDataReader = command.ExecuteReader()
+            Dim first As Integer = If(rows.FieldCount > 0 AndAlso rows.GetName(0).ToLower() = "ret", 1, 0)
+            Dim status As Integer = 0
+            Dim values As New List(Of Object)
+            If outputs.Count = 0 AndAlso rows.FieldCount > first Then
+                reply.AddResults(rows, first, DoneInProc)
+            Else
+                Dim row As Boolean = rows.Read()
+                If row AndAlso first = 1 Then
+                    status = CInt(rows(0))
+                End If
+                For i As Integer = 0 To outputs.Count - 1
+                    values.Add(If(row AndAlso first + i < rows.FieldCount, rows(first + i), DBNull.Value))
+                Next
+            End If
+            reply.AddReturnStatus(status)
+            For i As Integer = 0 To values.Count - 1
+                reply.AddReturnValue(outputs(i), parameters(outputs(i)).Key, values(i))
+            Next
+        End Using
+        reply.AddDone(False, DoneProc)
+    End Sub
+
+    ''' <summary>
+    ''' Runs a SQL batch as it is and gives back its rows or its row count.
+    ''' </summary>
+    Private Function Batch(ByVal connection As OdbcConnection, ByVal transaction As OdbcTransaction, ByVal message As Byte()) As Byte()
+        Dim reply As New Tokens()
+        Dim start As Integer = BitConverter.ToInt32(message, 0)
+        Try
+            Using command As OdbcCommand = NewCommand(Encoding.Unicode.GetString(message, start, message.Length - start), connection, transaction, New List(Of Object)), rows As OdbcDataReader = command.ExecuteReader()
+                reply.AddResults(rows, 0, &HFD)
+            End Using
+        Catch ex As Exception
+            Return Refusal(ex)
+        End Try
+        Return reply.ToArray()
+    End Function
+
+    ''' <summary>
+    ''' A transaction manager request on the connection's own ODBC transaction: begin (5), or commit
+    ''' (7) or rollback (8), whose flags after the transaction's name may ask for a new one at once.
+    ''' </summary>
+    Private Function Transact(ByVal connection As OdbcConnection, ByRef transaction As OdbcTransaction, ByVal message As Byte()) As Byte()
+        Dim reply As New Tokens()
+        Dim at As Integer = BitConverter.ToInt32(message, 0)
+        Dim request As Integer = BitConverter.ToUInt16(message, at)
+        Try
+            Dim begin As Boolean = request = 5
+            If Not begin Then
+                begin = (message(at + 3 + message(at + 2) * 2) And 1) = 1
+                If transaction IsNot Nothing Then
+                    If request = 7 Then
+                        transaction.Commit()
+                    Else
+                        transaction.Rollback()
+                    End If
+                    transaction = Nothing
+                End If
+                reply.AddTransaction(CByte(If(request = 7, 9, 10)))
+            End If
+            If begin Then
+                transaction = connection.BeginTransaction()
+                reply.AddTransaction(8)
+            End If
+            reply.AddDone(False)
+        Catch ex As Exception
+            Return Refusal(ex)
+        End Try
+        Return reply.ToArray()
+    End Function
+
+    ''' <summary>
+    ''' The reply to a request that failed: ERROR with the failure's text, then DONE marked so.
+    ''' </summary>
+    Private Function Refusal(ByVal ex As Exception) As Byte()
+        Dim reply As New Tokens()
+        reply.AddError(50000, 16, ex.Message)
+        reply.AddDone(True)
+        Return reply.ToArray()
+    End Function
+
+    ''' <summary>
+    ''' A command on the connection and its transaction, with its ? markers bound to values in
+    ''' order: bytes as an image, integers as integers and the rest as text.
+    ''' </summary>
+    Private Function NewCommand(ByVal sql As String, ByVal connection As OdbcConnection, ByVal transaction As OdbcTransaction, ByVal values As List(Of Object)) As OdbcCommand
+        Dim command As New OdbcCommand(sql, connection, transaction)
+        For Each value As Object In values
+            command.Parameters.Add("@" & command.Parameters.Count, If(TypeOf value Is Byte(), OdbcType.Image, If(TypeOf value Is Integer, OdbcType.Int, OdbcType.NVarChar))).Value = If(value, DBNull.Value)
+        Next
+        Return command
+    End Function
+
+    ''' <summary>
+    ''' Reads an RPC request: its headers, the procedure by number or by name, then each parameter's
+    ''' name, status, type and value. Only the types that SqlClient and FreeTDS send for these calls:
+    ''' NVARCHAR, NTEXT, VARCHAR (code page 1252) and VARBINARY.
     ''' </summary>
     Private Class RpcReader
         Private ReadOnly m_Message As Byte()
         Private m_Position As Integer
         Public ReadOnly ProcId As Integer
+        Public ReadOnly ProcName As String
 
         Public Sub New(ByVal message As Byte())
             m_Message = message
             m_Position = BitConverter.ToInt32(message, 0)
-            If ReadUInt16() = &HFFFF Then
+            Dim nameLength As Integer = ReadUInt16()
+            If nameLength = &HFFFF Then
                 ProcId = ReadUInt16()
+            Else
+                ProcName = Encoding.Unicode.GetString(ReadBytes(nameLength * 2))
             End If
             m_Position += 2
         End Sub
@@ -255,25 +407,37 @@ Module SqlServerStandIn
             Return bytes
         End Function
 
-        Public Function ReadParameter() As KeyValuePair(Of String, Object)
+        ''' <summary>
+        ''' One parameter's name and value, text or bytes; output tells whether it is sent as an
+        ''' output slot (status bit 1).
+        ''' </summary>
+        Public Function ReadParameter(Optional ByRef output As Boolean = False) As KeyValuePair(Of String, Object)
             Dim nameLength As Integer = m_Message(m_Position)
             m_Position += 1
             Dim name As String = Encoding.Unicode.GetString(ReadBytes(nameLength * 2))
+            output = (m_Message(m_Position) And 1) = 1
             m_Position += 1
             Dim type As Byte = m_Message(m_Position)
             m_Position += 1
-            Dim maxLength As Integer = ReadUInt16()
             Dim value As Byte()
             Select Case type
-                Case &HE7
+                Case &HE7, &HA7
+                    Dim maxLength As Integer = ReadUInt16()
                     m_Position += 5
                     value = ReadValue(maxLength)
-                    Return New KeyValuePair(Of String, Object)(name, If(value Is Nothing, Nothing, Encoding.Unicode.GetString(value)))
+                Case &H63
+                    ' A four-byte maximum, the collation, then a four-byte length.
+                    m_Position += 9
+                    Dim length As Integer = BitConverter.ToInt32(m_Message, m_Position)
+                    m_Position += 4
+                    value = If(length = -1, Nothing, ReadBytes(length))
                 Case &HA5
-                    Return New KeyValuePair(Of String, Object)(name, ReadValue(maxLength))
+                    Return New KeyValuePair(Of String, Object)(name, ReadValue(ReadUInt16()))
                 Case Else
                     Throw New NotSupportedException("TDS type 0x" & Hex(type) & " is not handled here.")
             End Select
+            Dim text As Encoding = If(type = &HA7, Encoding.GetEncoding(1252), Encoding.Unicode)
+            Return New KeyValuePair(Of String, Object)(name, If(value Is Nothing, Nothing, text.GetString(value)))
         End Function
 
         ''' <summary>
@@ -349,11 +513,124 @@ Module SqlServerStandIn
             m_Writer.Write(New Byte() {15, 0, 7, &HD0})
         End Sub
 
-        Public Sub AddDone(ByVal failed As Boolean)
-            m_Writer.Write(CByte(&HFD))
-            m_Writer.Write(CUShort(If(failed, 2, 0)))
+        ''' <summary>
+        ''' DONE, or the DONEPROC or DONEINPROC given, with the row count when there is one.
+        ''' </summary>
+        Public Sub AddDone(ByVal failed As Boolean, Optional ByVal token As Byte = &HFD, Optional ByVal count As Integer = -1)
+            m_Writer.Write(token)
+            m_Writer.Write(CUShort(If(failed, 2, 0) Or If(count >= 0, &H10, 0)))
             m_Writer.Write(CUShort(0))
-            m_Writer.Write(0L)
+            m_Writer.Write(CLng(Math.Max(count, 0)))
+        End Sub
+
+        ''' <summary>
+        ''' The rows of reader from column first on (COLMETADATA, then a ROW each) and the DONE token
+        ''' given with their count; a statement without columns gives only its row count.
+        ''' </summary>
+        Public Sub AddResults(ByVal reader As OdbcDataReader, ByVal first As Integer, ByVal done As Byte)
+            Dim count As Integer = reader.RecordsAffected
+            If reader.FieldCount > first Then
+                m_Writer.Write(CByte(&H81))
+                m_Writer.Write(CUShort(reader.FieldCount - first))
+                For i As Integer = first To reader.FieldCount - 1
+                    m_Writer.Write(0)
+                    m_Writer.Write(CUShort(1))
+                    WriteType(reader.GetFieldType(i))
+                    m_Writer.Write(CByte(reader.GetName(i).Length))
+                    WriteText(reader.GetName(i))
+                Next
+                count = 0
+                Do While reader.Read()
+                    m_Writer.Write(CByte(&HD1))
+                    For i As Integer = first To reader.FieldCount - 1
+                        WriteValue(reader.GetFieldType(i), reader(i))
+                    Next
+                    count += 1
+                Loop
+            End If
+            AddDone(False, done, count)
+        End Sub
+
+        Public Sub AddReturnStatus(ByVal status As Integer)
+            m_Writer.Write(CByte(&H79))
+            m_Writer.Write(status)
+        End Sub
+
+        ''' <summary>
+        ''' RETURNVALUE of the output slot at ordinal, typed as its value.
+        ''' </summary>
+        Public Sub AddReturnValue(ByVal ordinal As Integer, ByVal name As String, ByVal value As Object)
+            m_Writer.Write(CByte(&HAC))
+            m_Writer.Write(CUShort(ordinal))
+            m_Writer.Write(CByte(name.Length))
+            WriteText(name)
+            m_Writer.Write(CByte(1))
+            m_Writer.Write(0)
+            m_Writer.Write(CUShort(1))
+            WriteType(value.GetType())
+            WriteValue(value.GetType(), value)
+        End Sub
+
+        ''' <summary>
+        ''' ENVCHANGE of a transaction begun (8), committed (9) or rolled back (10), under the one
+        ''' descriptor that this stand-in gives every transaction.
+        ''' </summary>
+        Public Sub AddTransaction(ByVal change As Byte)
+            m_Writer.Write(New Byte() {&HE3, 11, 0, change})
+            If change = 8 Then
+                m_Writer.Write(CByte(8))
+                m_Writer.Write(1L)
+                m_Writer.Write(CByte(0))
+            Else
+                m_Writer.Write(CByte(0))
+                m_Writer.Write(CByte(8))
+                m_Writer.Write(1L)
+            End If
+        End Sub
+
+        Private Shared Function IsInteger(ByVal type As Type) As Boolean
+            Return type Is GetType(Short) OrElse type Is GetType(Integer) OrElse type Is GetType(Long)
+        End Function
+
+        ''' <summary>
+        ''' TYPE_INFO: bytes as VARBINARY(MAX), integers as INT and anything else as NVARCHAR(4000).
+        ''' </summary>
+        Private Sub WriteType(ByVal type As Type)
+            If type Is GetType(Byte()) Then
+                m_Writer.Write(New Byte() {&HA5, &HFF, &HFF})
+            ElseIf IsInteger(type) Then
+                m_Writer.Write(New Byte() {&H26, 4})
+            Else
+                m_Writer.Write(New Byte() {&HE7, &H40, &H1F, 9, 4, &HD0, 0, &H34})
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' A value of a type that WriteType wrote: VARBINARY(MAX) in one chunk (PLP), the others with
+        ''' their length first. A database null is a length of all ones, or 0 for INT.
+        ''' </summary>
+        Private Sub WriteValue(ByVal type As Type, ByVal value As Object)
+            If type Is GetType(Byte()) Then
+                Dim bytes As Byte() = If(IsDBNull(value), Nothing, CType(value, Byte()))
+                m_Writer.Write(If(bytes Is Nothing, -1L, bytes.Length))
+                If bytes IsNot Nothing AndAlso bytes.Length > 0 Then
+                    m_Writer.Write(bytes.Length)
+                    m_Writer.Write(bytes)
+                End If
+                If bytes IsNot Nothing Then
+                    m_Writer.Write(0)
+                End If
+            ElseIf IsInteger(type) Then
+                m_Writer.Write(CByte(If(IsDBNull(value), 0, 4)))
+                If Not IsDBNull(value) Then
+                    m_Writer.Write(CInt(value))
+                End If
+            ElseIf IsDBNull(value) Then
+                m_Writer.Write(CUShort(&HFFFF))
+            Else
+                m_Writer.Write(CUShort(value.ToString().Length * 2))
+                WriteText(value.ToString())
+            End If
         End Sub
     End Class
 

@@ -471,6 +471,10 @@ Module SqlServerStandIn
     Private Class Tokens
         Private ReadOnly m_Stream As New MemoryStream()
         Private ReadOnly m_Writer As New BinaryWriter(m_Stream, Encoding.Unicode)
+        ''' <summary>
+        ''' Latin1_General_CI_AS: the server's collation, and that of every text column it sends.
+        ''' </summary>
+        Private Shared ReadOnly Collation As Byte() = {9, 4, &HD0, 0, &H34}
 
         Public Function ToArray() As Byte()
             Return m_Stream.ToArray()
@@ -500,7 +504,9 @@ Module SqlServerStandIn
         ''' text parameters.
         ''' </summary>
         Public Sub AddCollation()
-            m_Writer.Write(New Byte() {&HE3, 8, 0, 7, 5, 9, 4, &HD0, 0, &H34, 0})
+            m_Writer.Write(New Byte() {&HE3, 8, 0, 7, 5})
+            m_Writer.Write(Collation)
+            m_Writer.Write(CByte(0))
         End Sub
 
         Public Sub AddLoginAck()
@@ -601,7 +607,8 @@ Module SqlServerStandIn
             ElseIf IsInteger(type) Then
                 m_Writer.Write(New Byte() {&H26, 4})
             Else
-                m_Writer.Write(New Byte() {&HE7, &H40, &H1F, 9, 4, &HD0, 0, &H34})
+                m_Writer.Write(New Byte() {&HE7, &H40, &H1F})
+                m_Writer.Write(Collation)
             End If
         End Sub
 
@@ -613,11 +620,11 @@ Module SqlServerStandIn
             If type Is GetType(Byte()) Then
                 Dim bytes As Byte() = If(IsDBNull(value), Nothing, CType(value, Byte()))
                 m_Writer.Write(If(bytes Is Nothing, -1L, bytes.Length))
-                If bytes IsNot Nothing AndAlso bytes.Length > 0 Then
-                    m_Writer.Write(bytes.Length)
-                    m_Writer.Write(bytes)
-                End If
                 If bytes IsNot Nothing Then
+                    If bytes.Length > 0 Then
+                        m_Writer.Write(bytes.Length)
+                        m_Writer.Write(bytes)
+                    End If
                     m_Writer.Write(0)
                 End If
             ElseIf IsInteger(type) Then

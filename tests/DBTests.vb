@@ -98,4 +98,20 @@ Public Class DBTests
         Assert.Equal(message, db.LastError)
     End Sub
 
+    <Fact>
+    Public Sub AQueryAfterAProcedureCallOnTheSameConnectionGivesItsColumnsAndRow()
+        Assert.Equal(0, db.OpenQuery("{call ObjectsPhysicalDelete(?)}"))
+        db.SetParameterByNumber(0, "no-such-object")
+        Assert.Equal(0, db.ExecuteQuery())
+        db.CloseQuery()
+        Assert.Equal(0, db.OpenQuery("SELECT ""O_ID"", ""Blob"", ""DisplayRotation"" FROM objects WHERE ""D_ID"" = ?"))
+        db.SetParameterByNumber(0, d)
+        Assert.Equal(0, db.RetrieveQuery())
+        Assert.Equal(3, db.ColumnCount())
+        Dim eof As Boolean
+        Assert.Equal(0, db.GetNext(eof))
+        Assert.False(eof)
+        Assert.Equal(oid, db.GetColumn("O_ID"))
+    End Sub
+
 End Class

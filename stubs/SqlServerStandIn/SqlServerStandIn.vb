@@ -520,11 +520,12 @@ Module SqlServerStandIn
         End Sub
 
         ''' <summary>
-        ''' DONE, or the DONEPROC or DONEINPROC given, with the row count when there is one.
+        ''' DONE, or the DONEPROC or DONEINPROC given, with the row count when there is one. A
+        ''' DONEINPROC is always followed by the procedure's RETURNSTATUS and DONEPROC, so it says more.
         ''' </summary>
         Public Sub AddDone(ByVal failed As Boolean, Optional ByVal token As Byte = &HFD, Optional ByVal count As Integer = -1)
             m_Writer.Write(token)
-            m_Writer.Write(CUShort(If(failed, 2, 0) Or If(count >= 0, &H10, 0)))
+            m_Writer.Write(CUShort(If(failed, 2, 0) Or If(count >= 0, &H10, 0) Or If(token = DoneInProc, 1, 0)))
             m_Writer.Write(CUShort(0))
             m_Writer.Write(CLng(Math.Max(count, 0)))
         End Sub

@@ -37,6 +37,20 @@ Public Class DBTests
         db.SetParameterOutByNumber(2)
         Assert.Equal(0, db.ExecuteQuery())
         Assert.Equal({"0", "R9", d}, {db.GetParameterByNumber(0), db.GetParameterByNumber(2), db.GetParameterByNumber(3)})
+        ' The same query runs again with its slots.
+        Assert.Equal(0, db.ExecuteQuery())
+        Assert.Equal("R9", db.GetParameterByNumber(2))
+        db.CloseQuery()
+
+        ' A slot set as output and then given a value keeps its output size both ways.
+        Dim longIdentifier As New String("x"c, 200)
+        Assert.Equal(0, db.OpenQuery("{? = call ObjectsInsertB_ID(" & String.Join(", ", Enumerable.Repeat("?", 21)) & ")}"))
+        db.SetParameterOutByNumber(15, 2048)
+        For slot As Integer = 1 To 21
+            db.SetParameterByNumber(slot, If(slot = 15, longIdentifier, ""))
+        Next
+        Assert.Equal(0, db.ExecuteQuery())
+        Assert.Equal(longIdentifier, db.GetParameterByNumber(15))
         db.CloseQuery()
 
         ' A slot set as output and then given a value is sent both ways.
@@ -63,6 +77,17 @@ Public Class DBTests
         Assert.Equal(0, db.GetNext(eof))
         Assert.True(eof)
         Assert.Equal(1, db.OpenQuery("{call ObjectsRetrieve(?, ?, ?)}"))
+
+        ' Once the query is closed, the next one runs on the same connection.
+        db.CloseQuery()
+        Assert.Equal(0, db.OpenQuery("{call ObjectsRetrieve(?, ?, ?)}"))
+        db.SetParameterByNumber(0, "S1")
+        db.SetParameterByNumber(1, "tester")
+        db.SetParameterByNumber(2, oid)
+        Assert.Equal(0, db.RetrieveQuery())
+        eof = False
+        Assert.Equal(0, db.GetNext(eof))
+        Assert.Equal(oid, db.GetColumn("O_ID"))
     End Sub
 
     <Fact>

@@ -23,10 +23,11 @@ Public Class FrmMainTests
     End Sub
 
     ''' <summary>
-    ''' Writes the .ini, with an interval long enough that the timer never ticks in a test.
+    ''' Writes the .ini, with an interval long enough that the timer never ticks in a test, the lines
+    ''' given, then the database account.
     ''' </summary>
     Private Sub WriteIni(ByVal ParamArray lines() As String)
-        File.WriteAllLines(Path.Combine(folder, "R1SmtUpgradeUtility.ini"), {"[Settings]", "Interval=600000"}.Concat(lines))
+        File.WriteAllLines(Path.Combine(folder, "R1SmtUpgradeUtility.ini"), {"[Settings]", "Interval=600000"}.Concat(lines).Concat({"DBUser=PELLETO", "DBPassword=<password>"}))
     End Sub
 
     ''' <summary>
@@ -93,6 +94,19 @@ Public Class FrmMainTests
             Assert.Equal("7", GetField(form, "m_D_ID"))
         End Using
         Assert.Equal("State=0", File.ReadAllText(Path.Combine(folder, "R1SmtUpgradeUtility.sta")).Trim())
+
+        ' An empty state file starts from 0 too.
+        File.WriteAllText(Path.Combine(folder, "R1SmtUpgradeUtility.sta"), "")
+        Using form As New R1SmtUpgradeUtility.frmMain()
+            form.Show()
+            Assert.Equal(0L, GetField(form, "m_currentRecord"))
+        End Using
+        Assert.Equal("State=0", File.ReadAllText(Path.Combine(folder, "R1SmtUpgradeUtility.sta")).Trim())
+
+        ' The database account is the .ini's.
+        Dim wrongAccount As frmMain = Start("DBPassword=not the password")
+        Assert.False(Tick(wrongAccount))
+        Assert.Contains("Login failed", wrongAccount.txtMessage.Text)
     End Sub
 
     <Fact>
@@ -125,6 +139,12 @@ Public Class FrmMainTests
     Public Sub AnImageTheEngineRefusesIsLoggedAndSkippedWhileAFailedStoreIsLeftForARetry()
         Dim refused As String = ""
         Dim state As Integer = Store(Encoding.ASCII.GetBytes("not a photo"), refused)
+        ' Shown, these bytes fail to load as an image: the timer goes on, to try the record again.
+        Dim shown As frmMain = Start("ShowImage=1")
+        CallPrivate(shown, "Timer_Tick", shown, EventArgs.Empty)
+        Assert.True(shown.Timer.Enabled)
+        Assert.Equal(60000, shown.Timer.Interval)
+        Assert.Equal(0, StoredState())
         Assert.True(Tick(Start()))
         Assert.Contains("Error converting image", Scalar("SELECT ""ErrText"" FROM smt_enroll_errors WHERE ""O_ID"" = ?", refused))
         Assert.Equal(state, StoredState())

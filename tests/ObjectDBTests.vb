@@ -36,17 +36,6 @@ Public Class ObjectDBTests
         Return Table(columns, data, n).Single()
     End Function
 
-    ''' <summary>
-    ''' The O_ID of the face front that store adds, for the inserts that take O_ID by value.
-    ''' </summary>
-    Private Function StoredBy(ByVal store As Func(Of Object)) As String
-        Dim largest As String = "", state As Integer, oid As String = "", topD As String = ""
-        Ok(objects.RetrieveLargestState(largest))
-        Ok(store())
-        Ok(objects.RetrieveByFaceStateMulti(CInt(largest), state, oid, topD))
-        Return oid
-    End Function
-
     <Fact>
     Public Sub StoreHandsBackTheNewObjectsIdsAndKeepsWhatWasSent()
         Dim oid As String = "", identifier As String = ""
@@ -60,13 +49,15 @@ Public Class ObjectDBTests
         Assert.Equal(d, Fields(callersOid)("D_ID"))
 
         Dim mine As String = "MINE-" & d
-        Dim given As String = StoredBy(Function() objects.InsertEx(d, "R1", "F1", "FI1", photo, "FACEFRONT", "A", "CAPTURE", "M", "NONE", "JPG", 0, mine, "", "", 0, 0, "", 11, 12, 13, 14, ""))
+        Dim given As String = ""
+        Ok(objects.InsertEx(d, "R1", "F1", "FI1", photo, "FACEFRONT", "A", "CAPTURE", "M", "NONE", "JPG", 0, mine, "", "", 0, 0, "", 11, 12, 13, 14, given))
         Dim columns As String() = Nothing, data As String() = Nothing, n As Integer
         Ok(objects.FacePositionRetrieveBy_O_ID(given, columns, data, n))
         Assert.Equal({"11", "12", "13", "14"}, data.Take(4))
         Assert.Equal(mine, Fields(given)("Identifier"))
 
-        Dim byBlobId As String = StoredBy(Function() objects.InsertB_ID(d, "R1", "F1", "FI1", "B-7", "FACEFRONT", "A", "CAPTURE", "M", "NONE", "JPG", 0, "", "", "", 0, 0, "", ""))
+        Dim byBlobId As String = ""
+        Ok(objects.InsertB_ID(d, "R1", "F1", "FI1", "B-7", "FACEFRONT", "A", "CAPTURE", "M", "NONE", "JPG", 0, "", "", "", 0, 0, "", byBlobId))
         Assert.Equal("B-7", Fields(byBlobId)("B_ID"))
 
         Dim thumb As String = "", thumbByBlobId As String = "", thumbIdentifier As String = ""
@@ -75,8 +66,8 @@ Public Class ObjectDBTests
         Assert.Equal({oid, "T2", "B-8"}, {Fields(thumbByBlobId)("Full_O_ID"), Fields(thumbByBlobId)("ThumbnailType_ID"), Fields(thumbByBlobId)("B_ID")})
         Assert.Equal(oid, Fields(thumb)("Full_O_ID"))
 
-        Dim loose As String = StoredBy(Function() objects.InsertLl(photo, "FACEFRONT", "A", "CAPTURE", "M", "NONE", "JPG", 0, "", "", "", 1.5D, 2.5D, "", ""))
-        Dim looseNoSecurity As String = ""
+        Dim loose As String = "", looseNoSecurity As String = ""
+        Ok(objects.InsertLl(photo, "FACEFRONT", "A", "CAPTURE", "M", "NONE", "JPG", 0, "", "", "", 1.5D, 2.5D, "", loose))
         Ok(objects.InsertLlNoSecurity(photo, "FACEFRONT", "A", "CAPTURE", "M", "NONE", "JPG", 0, "", "", "", 1.5D, 2.5D, "", looseNoSecurity))
         Assert.Equal("JPG", Fields(loose)("ObjectFormatCode"))
         Assert.Equal("", Fields(looseNoSecurity)("D_ID"))

@@ -242,8 +242,7 @@ ErrorHandler:
 
     ''' <summary>
     ''' Only prepares the command. Parameters are collected afterwards and bound in RetrieveQuery or
-    ''' ExecuteQuery. It returns 1 while a result set is open, and only Disconnect lowers that flag
-    ''' in this class.
+    ''' ExecuteQuery. It returns 1 while a result set is open, until CloseQuery or Disconnect.
     ''' </summary>
     Public Function OpenQuery(ByRef strSQL As String) As Integer
 
@@ -306,6 +305,14 @@ ErrorHandler:
 
         If m_blnQueryActive = False Then
             Exit Sub
+        End If
+
+        ' The query's reader is closed with it, so the connection can run the next one.
+        If m_blnResultSetActive Then
+            If m_DataReader.IsClosed = False Then
+                m_DataReader.Close()
+            End If
+            m_blnResultSetActive = False
         End If
 
         ClearParameters()
@@ -779,7 +786,9 @@ ErrorHandler:
             UpdateMaxParameterIndex(intParameterIndex)
         Else
             m_Parameters.Item(PARAMETERSKEYPREFIX & intParameterIndex).Direction = System.Data.ParameterDirection.InputOutput
-            m_Parameters.Item(PARAMETERSKEYPREFIX & intParameterIndex).Size = lngSize
+            If lngSize > m_Parameters.Item(PARAMETERSKEYPREFIX & intParameterIndex).Size Then
+                m_Parameters.Item(PARAMETERSKEYPREFIX & intParameterIndex).Size = lngSize
+            End If
             m_Parameters.Item(PARAMETERSKEYPREFIX & intParameterIndex).Value = Trim(strParameterVal)
         End If
 
@@ -841,9 +850,10 @@ ErrorHandler:
             UpdateMaxParameterIndex(intParameterIndex)
         Else
             m_Parameters.Item(PARAMETERSKEYPREFIX & intParameterIndex).Direction = System.Data.ParameterDirection.InputOutput
-            ' On this path the size is ParameterSize as passed, not the larger value worked out
-            ' above.
-            m_Parameters.Item(PARAMETERSKEYPREFIX & intParameterIndex).Size = ParameterSize
+            ' On this path the size only grows, so an output declared larger keeps its size.
+            If lngSize > m_Parameters.Item(PARAMETERSKEYPREFIX & intParameterIndex).Size Then
+                m_Parameters.Item(PARAMETERSKEYPREFIX & intParameterIndex).Size = lngSize
+            End If
             m_Parameters.Item(PARAMETERSKEYPREFIX & intParameterIndex).Value = Trim(strParameterVal)
         End If
 
@@ -1067,6 +1077,9 @@ ErrorHandler:
 
         SetParameters = 1
         lngDefaultSize = 999
+
+        ' The command may hold the parameters of an earlier run of this query; they are bound anew.
+        m_Command.Parameters.Clear()
 
         ' Indices are added from 0 upward because ODBC and OLE DB bind parameters by position, not
         ' by name. With indices 1 and 2 set, three parameters are bound, and index 0 is filled in

@@ -241,7 +241,7 @@ Public Class clsPMObjectDB
                             ByVal FirstEyeY As Integer, _
                             ByVal SecondEyeX As Integer, _
                             ByVal SecondEyeY As Integer, _
-                            ByVal O_ID As String) As Object
+                            ByRef O_ID As String) As Object
 
         Dim rc As Integer
 
@@ -342,7 +342,7 @@ Public Class clsPMObjectDB
                                 ByRef Latitude As Object, _
                                 ByRef Longitude As Object, _
                                 ByRef Parent_O_ID As String, _
-                                ByVal O_ID As String) As Object
+                                ByRef O_ID As String) As Object
 
         Dim rc As Integer
 
@@ -601,7 +601,7 @@ Public Class clsPMObjectDB
                                 ByRef Latitude As Object, _
                                 ByRef Longitude As Object, _
                                 ByRef Parent_O_ID As String, _
-                                ByVal O_ID As String) As Object
+                                ByRef O_ID As String) As Object
 
         Dim rc As Integer
 
@@ -3504,6 +3504,9 @@ Public Class clsPMObjectDB
             'Get column count
             numColumns = m_DB.ColumnCount()
             ReDim Columns(numColumns)
+            For i = 0 To numColumns - 1
+                Columns(i) = m_DB.GetColumnName(i)
+            Next i
             NumRows = 0
 
             'Get data

@@ -37,8 +37,8 @@ Public Class frmMain
 
         m_DSN = "Mugshot"
         m_DBServer = "localhost"
-        m_DBUsername = "PELLETO"
-        m_DBPassword = "<password>"
+        m_DBUsername = ""
+        m_DBPassword = ""
         m_showImage = 0
         m_site = ""
         m_userName = ""
@@ -103,6 +103,8 @@ Public Class frmMain
 
         m_site = config.GetString("Settings", "Site", "")
         m_DBServer = config.GetString("Settings", "DBServer", "localhost")
+        m_DBUsername = config.GetString("Settings", "DBUser", "")
+        m_DBPassword = config.GetString("Settings", "DBPassword", "")
         m_userName = config.GetString("Settings", "User", "")
 
         m_storedProc = config.GetString("Settings", "StoredProcedure", "")
@@ -116,7 +118,14 @@ Public Class frmMain
         ' The timer is stopped while a record is processed so that ticks cannot overlap. A False
         ' result backs off to 60000 ms (one minute) before the next attempt.
         Timer.Enabled = False
-        Dim success As Boolean = Me.ProcessNextRecord()
+        Dim success As Boolean = False
+        ' An error that escapes the record is shown and counts as a failure, so the timer still
+        ' starts again below.
+        Try
+            success = Me.ProcessNextRecord()
+        Catch ex As Exception
+            WriteMessage(ex.Message)
+        End Try
         If success = True Then
             Timer.Interval = m_timerInterval
         Else
@@ -296,8 +305,6 @@ exitPoint:
 
         Dim mstream As New System.IO.MemoryStream(img)
         b1 = Image.FromStream(mstream)
-        mstream.Close()
-        mstream.Dispose()
 
         imgHeight = b1.Height
         imgWidth = b1.Width
@@ -312,7 +319,16 @@ exitPoint:
             imgWidth = imgWidth * xFactor
         End If
         Dim callback As IntPtr
+        ' The image may read from its stream until the thumbnail is made, so the stream, the image
+        ' and the thumbnail shown before are released after it.
+        Dim shownImage As Image = PictureBox1.Image
         PictureBox1.Image = b1.GetThumbnailImage(imgWidth, imgHeight, Nothing, callback)
+        If shownImage IsNot Nothing Then
+            shownImage.Dispose()
+        End If
+        b1.Dispose()
+        mstream.Close()
+        mstream.Dispose()
 
     End Sub
 
@@ -324,7 +340,7 @@ exitPoint:
         Dim rc As Boolean = False
         Dim SQLConnectionstr As String
         Dim myCmd As SqlCommand
-        Dim myConnection As SqlConnection
+        Dim myConnection As SqlConnection = Nothing
         Dim p As Object
         Dim sql As String
 
@@ -333,7 +349,7 @@ exitPoint:
             ' The template size is placed in the SQL text as an integer, while the blob and IDs go
             ' in as parameters.
             sql = "EXEC ROC_SMT_ImportTemplate_Upgrade @TemplateBlob, " + tmpltSize.ToString + ", @O_ID, @D_ID"
-            SQLConnectionstr = "Server=" + m_DBServer + ";database=MUGSHOT;UID=PELLETO;PWD=<password>"
+            SQLConnectionstr = "Server=" + m_DBServer + ";database=MUGSHOT;UID=" + m_DBUsername + ";PWD=" + m_DBPassword
 
             myConnection = New SqlConnection(SQLConnectionstr)
             myCmd = New SqlCommand(sql, myConnection)
@@ -353,6 +369,10 @@ exitPoint:
 
         Catch ex As Exception
             rc = False
+            WriteMessage(ex.Message)
+            If myConnection IsNot Nothing Then
+                myConnection.Close()
+            End If
             GoTo exitPoint
         End Try
 
@@ -365,12 +385,12 @@ exitPoint:
         Dim rc As Boolean = False
         Dim SQLConnectionstr As String
         Dim myCmd As SqlCommand
-        Dim myConnection As SqlConnection
+        Dim myConnection As SqlConnection = Nothing
         Dim sql As String
 
         Try
 
-            SQLConnectionstr = "Server=" + m_DBServer + ";database=MUGSHOT;UID=PELLETO;PWD=<password>"
+            SQLConnectionstr = "Server=" + m_DBServer + ";database=MUGSHOT;UID=" + m_DBUsername + ";PWD=" + m_DBPassword
 
             ' SMT_TYPE_R1 (1) is passed as the first argument of the procedure.
             sql = "EXEC SmtEnrollLogError " & SMT_TYPE_R1.ToString & ",@D_ID,@O_ID,@ErrText"
@@ -389,6 +409,9 @@ exitPoint:
 
         Catch ex As Exception
             rc = False
+            If myConnection IsNot Nothing Then
+                myConnection.Close()
+            End If
             GoTo exitPoint
         End Try
 
@@ -530,7 +553,8 @@ exitPoint:
 
         Catch ex As Exception
             ' A missing or unreadable state file restarts from 0 and writes a new one. If that
-            ' write also fails, the state is -1.
+            ' write also fails, the state is -1. File 1 is closed first, in case the read failed.
+            FileClose(1)
             StateNumber = 0
             If Not SaveStateFile(0) Then
                 StateNumber = -1

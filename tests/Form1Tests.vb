@@ -43,6 +43,13 @@ Public Class Form1Tests
         ChooseFile(form.OpenFileDialog, form.btn_Right, Photo(150, 200, 2))
         Assert.Equal(New Size(150, 200), form.Picbox_Right.Image.Size)
         Assert.Equal(1.0, GetField(form, "m_scaleRightPhoto"))
+
+        ' A file that is no photo is not loaded, so its eyes cannot be set.
+        Dim notAPhoto As String = Path.GetTempFileName()
+        photos.Add(notAPhoto)
+        ChooseFile(form.OpenFileDialog, form.btn_Left, notAPhoto)
+        Assert.Null(form.Picbox_Left.Image)
+        Assert.False(form.btn_LeftLeft.Enabled)
     End Sub
 
     <Fact>
@@ -53,6 +60,9 @@ Public Class Form1Tests
         Assert.Equal("100, 120", form.txt_LeftLeft.Text)
         Assert.Equal(New Point(100, 120), GetField(form, "m_LeftLeftEyePoint"))
         Assert.Equal(0, GetField(form, "m_setEyeFlag"))
+        ' A click at the photo's edge marks the eye there too.
+        MarkEye(form.btn_LeftRight, form.Picbox_Left, New Point(1, 1))
+        Assert.Equal("2, 2", form.txt_LeftRight.Text)
 
         form.btn_ResetLeft.PerformClick()
         Assert.Equal("", form.txt_LeftLeft.Text)

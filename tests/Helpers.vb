@@ -42,12 +42,18 @@ Module Helpers
     End Function
 
     ''' <summary>
-    ''' Clicks browse, and answers the file dialog that it opens with path, as a user would.
+    ''' Clicks browse, and answers the file dialog that it opens with path, then closes any message
+    ''' box that follows, as a user would.
     ''' </summary>
     Sub ChooseFile(ByVal dialog As OpenFileDialog, ByVal browse As Button, ByVal path As String)
         Dim answer As New Timer() With {.Interval = 300}
+        Dim answered As Boolean = False
         AddHandler answer.Tick, Sub()
-                                    answer.Stop()
+                                    If answered Then
+                                        Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList().ForEach(Sub(f) f.Close())
+                                        Return
+                                    End If
+                                    answered = True
                                     CType(GetType(FileDialog).GetField("fileNameComboBox", Flags).GetValue(dialog), ComboBox).Text = path
                                     CType(GetType(FileDialog).GetField("openSaveButton", Flags).GetValue(dialog), Button).PerformClick()
                                 End Sub

@@ -48,6 +48,7 @@ Public Class Form1
         End If
 
         ' Set the picture
+        If Picbox_Left.Image IsNot Nothing Then Picbox_Left.Image.Dispose()
         Picbox_Left.Image = Nothing
 
         ' Allow user to pick a file
@@ -59,8 +60,8 @@ Public Class Form1
             LoadFile(m_filenameLeft, Picbox_Left, m_scaleLeftPhoto)
 
             ' 4. If photo is loaded, turn on the set eye buttons
-            btn_LeftLeft.Enabled = True
-            btn_LeftRight.Enabled = True
+            btn_LeftLeft.Enabled = Picbox_Left.Image IsNot Nothing
+            btn_LeftRight.Enabled = Picbox_Left.Image IsNot Nothing
 
             ' 5. Blank out the left eye locations
             txt_LeftLeft.Text = ""
@@ -86,6 +87,7 @@ Public Class Form1
         End If
 
         ' 2. Set the picture
+        If Picbox_Right.Image IsNot Nothing Then Picbox_Right.Image.Dispose()
         Picbox_Right.Image = Nothing
 
         ' 3. Allow user to pick a file
@@ -97,8 +99,8 @@ Public Class Form1
             LoadFile(m_filenameRight, Picbox_Right, m_scaleRightPhoto)
 
             ' 6. If photo is loaded, turn on the set eye buttons
-            btn_RightLeft.Enabled = True
-            btn_RightRight.Enabled = True
+            btn_RightLeft.Enabled = Picbox_Right.Image IsNot Nothing
+            btn_RightRight.Enabled = Picbox_Right.Image IsNot Nothing
 
             ' 7. Blank out the right eye locations
             txt_RightLeft.Text = ""
@@ -144,7 +146,7 @@ Public Class Form1
         Dim sizeRight As Integer                          ' Length of file for right photo
         Try
             ' 1. Attempt to read the right photo
-            brReaderRight = New System.IO.BinaryReader(System.IO.File.Open(m_filenameRight, IO.FileMode.Open))
+            brReaderRight = New System.IO.BinaryReader(System.IO.File.OpenRead(m_filenameRight))
             sizeRight = CInt(brReaderRight.BaseStream.Length)
             ' ReDim takes the upper bound, so the array holds sizeRight + 1 bytes. Only sizeRight
             ' is passed on as the length.
@@ -164,7 +166,7 @@ Public Class Form1
         Dim sizeLeft As Integer                           ' Length of file for left photo
         Try
             ' 1. Attempt to read the left photo
-            brReaderLeft = New System.IO.BinaryReader(System.IO.File.Open(m_filenameLeft, IO.FileMode.Open))
+            brReaderLeft = New System.IO.BinaryReader(System.IO.File.OpenRead(m_filenameLeft))
             sizeLeft = CInt(brReaderLeft.BaseStream.Length)
             ReDim r1photo1(sizeLeft)
             brReaderLeft.Read(r1photo1, 0, sizeLeft)
@@ -208,6 +210,7 @@ Public Class Form1
         If fileName = Nothing Then Return
 
         ' 4. Clear the picturebox
+        If picbox.Image IsNot Nothing Then picbox.Image.Dispose()
         picbox.Image = Nothing
 
         ' 5. Set cursor to waitcursor
@@ -225,7 +228,7 @@ Public Class Form1
             ' 6. Create binaryreader (BinaryReader) to read the photo
             Dim brReader As System.IO.BinaryReader
             Try
-                brReader = New System.IO.BinaryReader(System.IO.File.Open(fileName, IO.FileMode.Open))
+                brReader = New System.IO.BinaryReader(System.IO.File.OpenRead(fileName))
             Catch ex As Exception
                 ' a. Display the error
                 MsgBox("ERROR: " + ex.ToString())
@@ -261,6 +264,7 @@ Public Class Form1
                 Cursor.Current = Cursors.Arrow
 
             End With
+            bmpPhoto.Dispose()
 
         Catch ex As Exception
             Cursor.Current = Cursors.Arrow
@@ -386,9 +390,9 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Draws a 5x5 plus-shaped mark centred on x, y, in display pixels. SetPixel throws if any of
-    ''' the nine pixels falls outside the image, so the point must be at least 2 pixels inside every
-    ''' edge. The box's image must be a Bitmap for the cast to succeed.
+    ''' Draws a 5x5 plus-shaped mark centred on x, y, in display pixels. Of the nine pixels, only
+    ''' those inside the image are set, so a point near an edge is drawn in part. The box's image
+    ''' must be a Bitmap for the cast to succeed.
     ''' </summary>
     Private Sub DrawEyePoint(ByRef pbox As PictureBox, ByVal x As Integer, ByVal y As Integer)
 
@@ -399,15 +403,16 @@ Public Class Form1
         bmp = CType(pbox.Image, Bitmap)
 
         ' 2. Set the bitmap color at the location specified by x,y
-        bmp.SetPixel(x, y, Color.OrangeRed)
-        bmp.SetPixel(x - 1, y, Color.OrangeRed)
-        bmp.SetPixel(x - 2, y, Color.OrangeRed)
-        bmp.SetPixel(x + 1, y, Color.OrangeRed)
-        bmp.SetPixel(x + 2, y, Color.OrangeRed)
-        bmp.SetPixel(x, y - 1, Color.OrangeRed)
-        bmp.SetPixel(x, y - 2, Color.OrangeRed)
-        bmp.SetPixel(x, y + 1, Color.OrangeRed)
-        bmp.SetPixel(x, y + 2, Color.OrangeRed)
+        Dim inside As New Rectangle(0, 0, bmp.Width, bmp.Height)
+        If inside.Contains(x, y) Then bmp.SetPixel(x, y, Color.OrangeRed)
+        If inside.Contains(x - 1, y) Then bmp.SetPixel(x - 1, y, Color.OrangeRed)
+        If inside.Contains(x - 2, y) Then bmp.SetPixel(x - 2, y, Color.OrangeRed)
+        If inside.Contains(x + 1, y) Then bmp.SetPixel(x + 1, y, Color.OrangeRed)
+        If inside.Contains(x + 2, y) Then bmp.SetPixel(x + 2, y, Color.OrangeRed)
+        If inside.Contains(x, y - 1) Then bmp.SetPixel(x, y - 1, Color.OrangeRed)
+        If inside.Contains(x, y - 2) Then bmp.SetPixel(x, y - 2, Color.OrangeRed)
+        If inside.Contains(x, y + 1) Then bmp.SetPixel(x, y + 1, Color.OrangeRed)
+        If inside.Contains(x, y + 2) Then bmp.SetPixel(x, y + 2, Color.OrangeRed)
 
     End Sub
 
@@ -509,7 +514,7 @@ Public Class Form1
         Try
             ' If no left photo has been loaded, File.Open throws here and the message box shows
             ' the exception.
-            photoBR = New System.IO.BinaryReader(System.IO.File.Open(m_filenameLeft, IO.FileMode.Open))
+            photoBR = New System.IO.BinaryReader(System.IO.File.OpenRead(m_filenameLeft))
         Catch ex As Exception
             ' a. Display the error
             MsgBox("ERROR: " + ex.ToString())

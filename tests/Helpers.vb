@@ -57,6 +57,10 @@ Module Helpers
                                     CType(GetType(FileDialog).GetField("fileNameComboBox", Flags).GetValue(dialog), ComboBox).Text = path
                                     CType(GetType(FileDialog).GetField("openSaveButton", Flags).GetValue(dialog), Button).PerformClick()
                                 End Sub
+        ' The dialog opens in an empty folder: Mono's dialog makes thumbnails of the photos in the
+        ' folder it shows, and one answered while it does so never closes.
+        dialog.FileName = ""
+        dialog.InitialDirectory = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "BackEnd.Tests.dialog")).FullName
         answer.Start()
         browse.PerformClick()
         answer.Dispose()

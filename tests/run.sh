@@ -10,7 +10,7 @@ mono stubs/SqlServerStandIn/bin/Debug/net48/SqlServerStandIn.exe localhost Mugsh
 trap 'kill $! 2>/dev/null' EXIT
 sleep 1
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
-mono "$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" tests/bin/Debug/net48/BackEnd.Tests.dll -noshadow "$@" | tee /tmp/backend-tests.log
+timeout 600 mono "$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" tests/bin/Debug/net48/BackEnd.Tests.dll -noshadow -appdomains denied "$@" | tee /tmp/backend-tests.log
 summary=$(grep -oE 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+' /tmp/backend-tests.log | tail -1)
 total=$(echo "$summary" | sed -E 's/Total: ([0-9]+).*/\1/'); failed=$(echo "$summary" | sed -E 's/.*Failed: ([0-9]+)/\1/')
 echo "$((total - failed)) passed, $failed failed"

@@ -22,7 +22,7 @@ Partial Class Form1
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Me.bnt_ResetRight = New System.Windows.Forms.Button()
+        Me.btn_ResetRight = New System.Windows.Forms.Button()
         Me.btn_ResetLeft = New System.Windows.Forms.Button()
         Me.lbl_Instructions = New System.Windows.Forms.Label()
         Me.txt_RightRight = New System.Windows.Forms.TextBox()
@@ -48,13 +48,13 @@ Partial Class Form1
         CType(Me.Picbox_Left, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.SuspendLayout()
         '
-        'bnt_ResetRight
+        'btn_ResetRight
         '
-        Me.bnt_ResetRight.Location = New System.Drawing.Point(457, 449)
-        Me.bnt_ResetRight.Name = "bnt_ResetRight"
-        Me.bnt_ResetRight.Size = New System.Drawing.Size(75, 23)
-        Me.bnt_ResetRight.TabIndex = 35
-        Me.bnt_ResetRight.Text = "Reset Eyes"
+        Me.btn_ResetRight.Location = New System.Drawing.Point(457, 449)
+        Me.btn_ResetRight.Name = "btn_ResetRight"
+        Me.btn_ResetRight.Size = New System.Drawing.Size(75, 23)
+        Me.btn_ResetRight.TabIndex = 35
+        Me.btn_ResetRight.Text = "Reset Eyes"
         '
         'btn_ResetLeft
         '
@@ -243,7 +243,7 @@ Partial Class Form1
         Me.Controls.Add(Me.btnSetProbe)
         Me.Controls.Add(Me.chkRightUseEyes)
         Me.Controls.Add(Me.chkLeftUseEyes)
-        Me.Controls.Add(Me.bnt_ResetRight)
+        Me.Controls.Add(Me.btn_ResetRight)
         Me.Controls.Add(Me.btn_ResetLeft)
         Me.Controls.Add(Me.lbl_Instructions)
         Me.Controls.Add(Me.txt_RightRight)
@@ -269,7 +269,7 @@ Partial Class Form1
         Me.PerformLayout()
 
     End Sub
-    Friend WithEvents bnt_ResetRight As System.Windows.Forms.Button
+    Friend WithEvents btn_ResetRight As System.Windows.Forms.Button
     Friend WithEvents btn_ResetLeft As System.Windows.Forms.Button
     Friend WithEvents lbl_Instructions As System.Windows.Forms.Label
     Friend WithEvents txt_RightRight As System.Windows.Forms.TextBox

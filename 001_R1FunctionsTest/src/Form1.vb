@@ -3,7 +3,7 @@
 ''' not passed to extraction.
 ''' </summary>
 Public Class Form1
-    ' These are variables may may be useful
+    ' These are variables that may be useful
     Private m_filenameLeft As String                                      ' Filename of left photo
     Private m_filenameRight As String                                     ' Filename of right photo
     Private m_BMP1 As Bitmap                                 ' First bitmap file to compare
@@ -220,10 +220,6 @@ Public Class Form1
             ' 2. Range variables for scaling
             Dim numCols As Integer
             Dim numRows As Integer
-            Dim callback As Image.GetThumbnailImageAbort
-
-            ' 3. Working Variables
-            Dim scaleFactor As Double
 
             ' 6. Create binaryreader (BinaryReader) to read the photo
             Dim brReader As System.IO.BinaryReader
@@ -252,14 +248,13 @@ Public Class Form1
                 ' a. If image is too big vertically, then scale
                 If (numRows > 320) Then
                     ' i. If too big, scale the image
-                    scaleFactor = CDbl(320) / numRows
-                    scale = scaleFactor
+                    scale = 320 / numRows
                     numRows = 320
-                    numCols = numCols * scaleFactor
+                    numCols = numCols * scale
                 End If
 
                 ' 9. Display the photo (zoom only if necessary)
-                picbox.Image = .GetThumbnailImage(numCols, numRows, callback, New System.IntPtr())
+                picbox.Image = .GetThumbnailImage(numCols, numRows, Nothing, IntPtr.Zero)
 
                 Cursor.Current = Cursors.Arrow
 
@@ -363,10 +358,10 @@ Public Class Form1
 
         ' 3. Draw the left eyes
         If (m_LeftLeftEyePoint.X <> 0 And (m_LeftLeftEyePoint.Y <> 0)) Then
-            DrawEyePoint(Picbox_Left, CInt(CDbl(m_LeftLeftEyePoint.X) * m_scaleLeftPhoto), CInt(CDbl(m_LeftLeftEyePoint.Y) * m_scaleLeftPhoto))
+            DrawEyePoint(Picbox_Left, CInt(m_LeftLeftEyePoint.X * m_scaleLeftPhoto), CInt(m_LeftLeftEyePoint.Y * m_scaleLeftPhoto))
         End If
         If (m_LeftRightEyePoint.X <> 0 And (m_LeftRightEyePoint.Y <> 0)) Then
-            DrawEyePoint(Picbox_Left, CInt(CDbl(m_LeftRightEyePoint.X) * m_scaleLeftPhoto), CInt(CDbl(m_LeftRightEyePoint.Y) * m_scaleLeftPhoto))
+            DrawEyePoint(Picbox_Left, CInt(m_LeftRightEyePoint.X * m_scaleLeftPhoto), CInt(m_LeftRightEyePoint.Y * m_scaleLeftPhoto))
         End If
     End Sub
 
@@ -381,10 +376,10 @@ Public Class Form1
 
         ' 3. Draw the right eyes
         If (m_RightLeftEyePoint.X <> 0 And (m_RightLeftEyePoint.Y <> 0)) Then
-            DrawEyePoint(Picbox_Right, CInt(CDbl(m_RightLeftEyePoint.X) * m_scaleRightPhoto), CInt(CDbl(m_RightLeftEyePoint.Y) * m_scaleRightPhoto))
+            DrawEyePoint(Picbox_Right, CInt(m_RightLeftEyePoint.X * m_scaleRightPhoto), CInt(m_RightLeftEyePoint.Y * m_scaleRightPhoto))
         End If
         If (m_RightRightEyePoint.X <> 0 And (m_RightRightEyePoint.Y <> 0)) Then
-            DrawEyePoint(Picbox_Right, CInt(CDbl(m_RightRightEyePoint.X) * m_scaleRightPhoto), CInt(CDbl(m_RightRightEyePoint.Y) * m_scaleRightPhoto))
+            DrawEyePoint(Picbox_Right, CInt(m_RightRightEyePoint.X * m_scaleRightPhoto), CInt(m_RightRightEyePoint.Y * m_scaleRightPhoto))
         End If
 
     End Sub
@@ -471,7 +466,7 @@ Public Class Form1
     End Sub
 
 
-    Private Sub bnt_ResetRight_Click(sender As System.Object, e As System.EventArgs) Handles bnt_ResetRight.Click
+    Private Sub btn_ResetRight_Click(sender As System.Object, e As System.EventArgs) Handles btn_ResetRight.Click
         ' 1. Reset the right eyes
         m_RightLeftEyePoint.X = 0
         m_RightLeftEyePoint.Y = 0
@@ -533,18 +528,18 @@ Public Class Form1
         ' Eye-based extraction runs only when the box is checked and all four coordinates are
         ' nonzero. Otherwise the photo is extracted without eyes, and no message is shown.
         If chkLeftUseEyes.Checked Then useEye = True
-        Dim le1 As Integer
-        Dim le2 As Integer
-        Dim re1 As Integer
-        Dim re2 As Integer
+        Dim leftEyeX As Integer
+        Dim leftEyeY As Integer
+        Dim rightEyeX As Integer
+        Dim rightEyeY As Integer
         If useEye Then
             ' Check if eyes have been set, read them into the variables
             If ((m_LeftLeftEyePoint.X <> 0) And (m_LeftLeftEyePoint.Y <> 0) And (m_LeftRightEyePoint.X <> 0) And (m_LeftRightEyePoint.Y <> 0)) Then
                 ' Note that useEye is already set to TRUE
-                le1 = m_LeftLeftEyePoint.X
-                le2 = m_LeftLeftEyePoint.Y
-                re1 = m_LeftRightEyePoint.X
-                re2 = m_LeftRightEyePoint.Y
+                leftEyeX = m_LeftLeftEyePoint.X
+                leftEyeY = m_LeftLeftEyePoint.Y
+                rightEyeX = m_LeftRightEyePoint.X
+                rightEyeY = m_LeftRightEyePoint.Y
                 useEye = True
             Else
                 useEye = False
@@ -553,7 +548,7 @@ Public Class Form1
 
         Dim myResult As Integer = 0
         If useEye Then
-            myResult = R1Functions.R1Function_ExtractWithEyes(photo, photoLen, Me.m_Probe, Me.m_ProbeSize, le1, le2, re1, re2)
+            myResult = R1Functions.R1Function_ExtractWithEyes(photo, photoLen, Me.m_Probe, Me.m_ProbeSize, leftEyeX, leftEyeY, rightEyeX, rightEyeY)
         Else
             myResult = R1Functions.R1Function_Extract(photo, photoLen, Me.m_Probe, Me.m_ProbeSize)
         End If

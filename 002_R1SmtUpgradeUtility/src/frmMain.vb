@@ -62,7 +62,7 @@ Public Class frmMain
 
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Me.WriteMessage(ex.Message.ToString)
+            Me.WriteMessage(ex.Message)
         End Try
 
         ' If initialization throws before ReadConfiguration runs, the title shows "Mod:-1" from
@@ -298,35 +298,34 @@ exitPoint:
             Exit Sub
         End If
 
-        Dim b1 As Image
+        Dim photo As Image
         Dim imgHeight As Integer
         Dim imgWidth As Integer
-        Dim xFactor As Double
+        Dim scaleFactor As Double
 
         Dim mstream As New System.IO.MemoryStream(img)
-        b1 = Image.FromStream(mstream)
+        photo = Image.FromStream(mstream)
 
-        imgHeight = b1.Height
-        imgWidth = b1.Width
+        imgHeight = photo.Height
+        imgWidth = photo.Width
 
         If imgHeight > Me.PictureBox1.Height Then
 
             ' Only the height is fitted to the box. For example, a 400x282 image in a 141-high box
             ' gives a factor of 0.5 and a size of 200x141.
-            xFactor = Me.PictureBox1.Height / imgHeight
+            scaleFactor = Me.PictureBox1.Height / imgHeight
 
             imgHeight = Me.PictureBox1.Height
-            imgWidth = imgWidth * xFactor
+            imgWidth = imgWidth * scaleFactor
         End If
-        Dim callback As IntPtr
         ' The image may read from its stream until the thumbnail is made, so the stream, the image
         ' and the thumbnail shown before are released after it.
         Dim shownImage As Image = PictureBox1.Image
-        PictureBox1.Image = b1.GetThumbnailImage(imgWidth, imgHeight, Nothing, callback)
+        PictureBox1.Image = photo.GetThumbnailImage(imgWidth, imgHeight, Nothing, IntPtr.Zero)
         If shownImage IsNot Nothing Then
             shownImage.Dispose()
         End If
-        b1.Dispose()
+        photo.Dispose()
         mstream.Close()
         mstream.Dispose()
 
@@ -341,7 +340,7 @@ exitPoint:
         Dim SQLConnectionstr As String
         Dim myCmd As SqlCommand
         Dim myConnection As SqlConnection = Nothing
-        Dim p As Object
+        Dim p As SqlParameter
         Dim sql As String
 
         Try
@@ -430,7 +429,7 @@ exitPoint:
                      ByRef O_ID As String) As Integer
         Dim rc As Integer
         Dim objDB As New DB
-        Dim p As String
+        Dim sql As String
         Dim NextRecStr As String
         Dim retVal As Integer = 1
 
@@ -440,9 +439,9 @@ exitPoint:
             GoTo exitPoint
         End If
 
-        p = "{? = call " + CustomStoredProcedure + "(?, ?, ?, ?, ?, ?)}"
+        sql = "{? = call " + CustomStoredProcedure + "(?, ?, ?, ?, ?, ?)}"
 
-        rc = objDB.OpenQuery(p)
+        rc = objDB.OpenQuery(sql)
         If rc <> 0 Then
             WriteMessage(objDB.LastError)
             objDB.Disconnect()
@@ -517,7 +516,7 @@ exitPoint:
             FileClose(1)
             Success = -1 ' all OK
         Catch ex As Exception
-            WriteMessage(ex.Message.ToString)
+            WriteMessage(ex.Message)
             Success = 0 ' bad!
             GoTo exitPoint
         End Try
@@ -530,7 +529,7 @@ exitPoint:
   
         Dim textIn As String
         Dim keyValuePair() As String
-        Dim vs_Char As String
+        Dim stateText As String
         StateNumber = -1
 
         Dim startupPath As String = System.IO.Directory.GetCurrentDirectory()
@@ -545,11 +544,11 @@ exitPoint:
             Input(1, textIn)
             FileClose(1)
             keyValuePair = Split(textIn, "=")
-            vs_Char = Trim(keyValuePair(1))
+            stateText = Trim(keyValuePair(1))
 
             ' CInt limits the state to the Integer range. A larger stored value throws here and
             ' falls into the reset path below.
-            StateNumber = CInt(Val(vs_Char))
+            StateNumber = CInt(Val(stateText))
 
         Catch ex As Exception
             ' A missing or unreadable state file restarts from 0 and writes a new one. If that
@@ -571,12 +570,7 @@ exitPoint:
         Me.m_statusMessage_3 = Me.m_statusMessage_2
         Me.m_statusMessage_2 = Me.m_statusMessage_1
 
-        Dim now_date As Date = Date.Now
-        Dim time_string As String
-
-        time_string = now_date.ToString()
-
-        Me.m_statusMessage_1 = time_string & " : " & strMsg
+        Me.m_statusMessage_1 = Date.Now.ToString() & " : " & strMsg
         Me.txtMessage.Text = Me.m_statusMessage_1 & vbCrLf & _
                                 Me.m_statusMessage_2 & vbCrLf & _
                                 Me.m_statusMessage_3 & vbCrLf & _

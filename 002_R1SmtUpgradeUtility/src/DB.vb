@@ -391,8 +391,7 @@ ErrorHandler:
             Exit Function
         End If
 
-        Dim intResult As Object = m_DataReader.Read
-        If intResult = False Then
+        If m_DataReader.Read = False Then
             EOF = True
             Return 0
         End If

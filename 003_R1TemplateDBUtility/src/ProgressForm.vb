@@ -17,7 +17,7 @@ Partial Public Class ProgressForm
         ElseIf progress < 0 Then
             Me.ProgressBar.Value = 0
         Else
-            Me.ProgressBar.Value = CInt(progress)
+            Me.ProgressBar.Value = progress
         End If
     End Sub
 
